@@ -139,12 +139,9 @@ namespace Agilent.Agilent81150.Interop
 		// reset puts the instrument back to its power-on state.
 		internal static Instrument At(string resourceName, bool reset)
 		{
-			lock (instruments)
-			{
-				if (reset || !instruments.TryGetValue(resourceName, out var instrument))
-					instruments[resourceName] = instrument = new Instrument(resourceName);
-				return instrument;
-			}
+			if (reset || !instruments.TryGetValue(resourceName, out var instrument))
+				instruments[resourceName] = instrument = new Instrument(resourceName);
+			return instrument;
 		}
 
 		internal Channel Channel(string name) =>
