@@ -77,7 +77,7 @@ namespace Agilent.Agilent81150.Interop
 		public DriverSystem System { get; }
 		public bool Initialized => session != null;
 		public Channels Channels => new Channels(Open());
-		public Channels2 Channels2 => new Channels2(Open());
+		public Channels Channels2 => Channels;
 
 		public void Initialize(string resourceName, bool idQuery, bool reset, string optionString)
 		{
@@ -164,12 +164,6 @@ namespace Agilent.Agilent81150.Interop
 		readonly Instrument instrument;
 		internal Channels(Instrument instrument) { this.instrument = instrument; }
 		public IAgilent81150Channel this[string name] => instrument.Channel(name);
-	}
-
-	public class Channels2
-	{
-		readonly Instrument instrument;
-		internal Channels2(Instrument instrument) { this.instrument = instrument; }
 		public IAgilent81150Channel2 Item2(string name) => instrument.Channel(name);
 	}
 
