@@ -83,7 +83,7 @@ Public Class ProgramTests
       Assert.True(ch.AM.Enabled)
    End Sub
 
-   ' Each VB program drains the queue with its own ReadInstruemtError.
+   ' Each VB program drains the queue with its own ReadInstrumentError.
    <Theory>
    <InlineData("App")>
    <InlineData("AMLowLevel")>
